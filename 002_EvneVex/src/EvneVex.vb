@@ -521,6 +521,7 @@ Public Class EvneVex
             .Communities = _snmpCommunities
             Dim t As New Thread(AddressOf .Procesar)
             t.Name = String.Format("Thread{0}", strIP)
+            Threading.Interlocked.Increment(clsIPCheck.activeThreads)
             t.Start()
         End With
 

@@ -27,9 +27,8 @@ Public Class clsIPCheck
     ''' </summary>
     Public Communities As String()
 
+    ''' <summary>IPCheck counts the thread in activeThreads before starting it; Procesar counts it out.</summary>
     Public Sub Procesar()
-        Threading.Interlocked.Increment(activeThreads)
-
         WriteLog("THREAD;" & IP & ";Inicio de proceso;Threads activos:" & activeThreads.ToString, True)
 
         Dim NewMachine As clsMaquina
