@@ -1,0 +1,79 @@
+Imports EvneVex.ModImpresiones
+
+Public Class RulesTests
+
+    <Fact>
+    Public Sub ScheduleSaysWhyNoCycleRuns()
+        Using f As New Fixture
+            f.SetSetting("logDetallado", "1")
+            f.SetSetting("checkDays", "")
+            f.Start()
+            f.Tick()
+            Assert.Contains("PROCESS;-;Día no habilitado para realizar actualizaciones", f.Log())
+            Assert.Equal(60000.0, f.Timer().Interval)
+
+            f.SetField("_checkDays", "lu,ma,mi,ju,vi,sa,do")
+            f.SetField("diaUltimaActualizacion", 0L)
+            f.Tick()
+            Assert.Contains("PROCESS;-;Día habilitado para realizar actualizaciones", f.Log())
+            Assert.Equal(100.0, f.Timer().Interval)
+
+            f.SetField("_checkHourFrom", 24L)
+            f.Tick()
+            Assert.Contains("PROCESS;-;Aun no es la hora de inicio de actualizaciones", f.Log())
+
+            f.SetField("_checkHourFrom", 0L)
+            f.SetField("actualizacionesHechasHoy", f.Field("_checkTimesByDay"))
+            f.Tick()
+            Assert.Contains("PROCESS;-;Ya se realizaron todas las actualizaciones del día", f.Log())
+
+            f.SetField("actualizacionesHechasHoy", 0L)
+            f.SetField("minutosDesdeUltimaActualizacion", f.Field("_timeBetweenAttempts") - 10)
+            f.Tick()
+            Assert.Contains("PROCESS;-;Faltan 10 minutos hasta la próxima actualización", f.Log())
+            Assert.DoesNotContain("Iniciando actualización de lecturas", f.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CheckDayMatchesTheTwoLetterDays()
+        Using f As New Fixture
+            f.SetField("_checkDays", "lu,do")
+            Dim enabled = Enumerable.Range(1, 7).Where(Function(d) f.CallService("checkDay", CLng(d))).ToArray()
+            Assert.Equal({1, 2}, enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedDownloadIsLoggedAndLeavesTheSystemData()
+        Using f As New Fixture
+            f.SetSetting("sysRemoteFilename", "ftp://127.0.0.1:9/sys/system.sqlite")
+            File.WriteAllText(f.File("system.sqlite"), "old")
+            f.Start()
+            f.CallService("AutomaticUpdate", True)
+            Assert.Contains("Error 4: falló la descarga para actualización automática", f.SysLog())
+            Assert.Contains("Error 5: falló la actualización automática", f.SysLog())
+            Assert.Equal("old", File.ReadAllText(f.File("system.sqlite")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendWithoutClientDatabaseSaysSo()
+        Using f As New Fixture
+            f.Start()
+            f.CallService("Send", True, True)
+            Assert.Contains("No se encontró el archivo SQLite con las lecturas del cliente", f.SysLog())
+            Assert.DoesNotContain("Envío por mail", f.SysLog())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SerialsAndModelsAreNormalized()
+        Assert.Equal("ABC_123", Normalize("ABC 123."))
+        Assert.Equal("SN123", Normalize(Chr(1) & "SN123-54-0" & Chr(0)))
+        Assert.Equal("ABC", Normalize("%41%42%43"))
+        Assert.Equal("", Normalize("X"))
+        Assert.Equal("A", StringToHexa("%01%15%41"))
+        Assert.Equal("plain", StringToHexa("plain"))
+    End Sub
+End Class
