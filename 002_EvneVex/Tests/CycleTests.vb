@@ -20,7 +20,7 @@ Public Class Cycle
 
     ''' <summary>The activity log of the cycle, as gzipped for CD.</summary>
     Public Function SentLog() As String
-        Using gz As New IO.Compression.GZipStream(File.OpenRead(Directory.GetFiles(F.Folder, "EvneVex.log_*.gz").Single()), IO.Compression.CompressionMode.Decompress), reader As New StreamReader(gz)
+        Using gz As New IO.Compression.GZipStream(File.OpenRead(Directory.GetFiles(F.Folder, "EvneVex.log.*.gz").Single()), IO.Compression.CompressionMode.Decompress), reader As New StreamReader(gz)
             Return reader.ReadToEnd()
         End Using
     End Function
@@ -72,7 +72,7 @@ Public Class CycleTests
         Assert.False(File.Exists(C.OldCopy))
         Assert.Contains("Mail enviado", C.F.SysLog())
         Dim mail = Directory.GetFiles(Path.Combine(Fixture.CdFolder, "mail", "new")).Select(Function(m) File.ReadAllText(m)).Single(Function(m) m.Contains(Path.GetFileName(sent(0))))
-        Assert.Contains("EvneVex.log_", mail)
+        Assert.Contains("EvneVex.log.", mail)
         Assert.Equal("", C.F.Log())
     End Sub
 End Class

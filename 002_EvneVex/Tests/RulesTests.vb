@@ -68,6 +68,19 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub CopiesSentBeforeAreDeletedNextTime()
+        Using f As New Fixture
+            f.SetSetting("ftpDir", "ftp://127.0.0.1:9/cd/")
+            f.Start()
+            File.WriteAllText(f.File("client" & f.Id & ".sqlite"), "")
+            f.CallService("Send", False, True)
+            Assert.Equal(2, Directory.GetFiles(f.Folder, "*.20*").Length)
+            f.CallService("EliminarArchivosEnviados")
+            Assert.Empty(Directory.GetFiles(f.Folder, "*.20*"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SerialsAndModelsAreNormalized()
         Assert.Equal("ABC_123", Normalize("ABC 123."))
         Assert.Equal("SN123", Normalize(Chr(1) & "SN123-54-0" & Chr(0)))

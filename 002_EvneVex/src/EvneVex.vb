@@ -658,7 +658,7 @@ Public Class EvneVex
                 If Dir(My.Settings.logFullPath) = "" Then
                     WriteSysLog("  No se encontró el archivo de log:" & My.Settings.logFullPath)
                 Else
-                    sFile = My.Settings.logFullPath & "_" & Format(Now, "yyyy-MM-dd-HH-mm-ss") & ".gz"
+                    sFile = My.Settings.logFullPath & "." & Format(Now, "yyyy-MM-dd-HH-mm-ss") & ".gz"
 
                     ' CompressFile returns the source path unchanged for a hidden file or one
                     ' already ending in .gz. In that case the live log itself is sent.
