@@ -13,6 +13,8 @@ Public Class Cycle
         F.SetSetting("logDetallado", "1")
         OldCopy = F.File("client" & F.Id & ".sqlite." & Now.Year & "-01-01-00-00-00")
         File.WriteAllText(OldCopy, "")
+        Global.EvneVex.ModImpresiones.CreateDatabase()
+        F.Query("Client", "INSERT INTO counters VALUES (1, 1, 1, 'OLD', '2000-01-01 10:00:00', 40, 5, 'x', 'x', '')")
         F.Start()
         F.Tick() ' a new day
         F.Tick() ' the cycle
@@ -49,7 +51,7 @@ Public Class CycleTests
     Public Sub DatabasesAreCreatedAndSeeded()
         Assert.Equal({"69"}, C.F.Query("System", "SELECT count(*) FROM oids"))
         Assert.Equal({"10", "20", "30", "40"}, C.F.Query("System", "SELECT id FROM counterclasses"))
-        Assert.Equal({"0"}, C.F.Query("Client", "SELECT count(*) FROM counters WHERE readdate < date('now', '-1 month')"))
+        Assert.Empty(C.F.Query("Client", "SELECT id FROM counters WHERE serialnumber = 'OLD'"))
     End Sub
 
     <Fact>
