@@ -12,11 +12,9 @@ Namespace Messaging
     Public Class AgentFoundEventArgs
         Inherits EventArgs
         Public ReadOnly Property Agent As IPEndPoint
-        Public ReadOnly Property Variable As Variable
 
-        Public Sub New(agent As IPEndPoint, variable As Variable)
+        Public Sub New(agent As IPEndPoint)
             Me.Agent = agent
-            Me.Variable = variable
         End Sub
     End Class
 
@@ -66,13 +64,12 @@ Namespace Messaging
                     udp.Client.ReceiveTimeout = left
                     Dim from As New IPEndPoint(IPAddress.Any, 0)
                     Try
-                        Dim result = Ber.ParseResponse(udp.Receive(from), requestId)
-                        If result IsNot Nothing Then RaiseEvent AgentFound(Me, New AgentFoundEventArgs(from, result(0)))
+                        If Ber.ParseResponse(udp.Receive(from), requestId) IsNot Nothing Then RaiseEvent AgentFound(Me, New AgentFoundEventArgs(from))
                     Catch ex As SocketException When ex.SocketErrorCode = SocketError.TimedOut
                         Exit Do
                     Catch ex As SnmpException
                         ' An agent that answers with an error status is still an agent.
-                        RaiseEvent AgentFound(Me, New AgentFoundEventArgs(from, Nothing))
+                        RaiseEvent AgentFound(Me, New AgentFoundEventArgs(from))
                     End Try
                 Loop
             End Using

@@ -54,10 +54,6 @@ Public Class OctetString
     Public Sub New(text As String)
         Bytes = System.Text.Encoding.UTF8.GetBytes(text)
     End Sub
-
-    Public Overrides Function ToString() As String
-        Return System.Text.Encoding.UTF8.GetString(Bytes)
-    End Function
 End Class
 
 Public Class ObjectIdentifier
@@ -67,10 +63,6 @@ Public Class ObjectIdentifier
         Arcs = Array.ConvertAll(dotted.Trim(".").Split("."c), Function(s) UInteger.Parse(s))
         If Arcs.Length < 2 Then Throw New ArgumentException("OID needs at least two arcs: " & dotted)
     End Sub
-
-    Public Overrides Function ToString() As String
-        Return String.Join(".", Arcs)
-    End Function
 End Class
 
 Public Class Variable
