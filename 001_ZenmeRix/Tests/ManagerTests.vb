@@ -103,6 +103,7 @@ Public Class ManagerTests
             Assert.True(m.Form.Visible)
             m.Form.SalirToolStripMenuItem.PerformClick()
             Assert.True(m.Form.IsDisposed)
+            Assert.False(m.Form.NotifyIcon1.Visible)
             Assert.Contains("Sale del manager", m.Read("EvneVexSys.log"))
         End Using
     End Sub

@@ -257,6 +257,7 @@ Public Class frmMain
     Private Sub SalirToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SalirToolStripMenuItem.Click
         WriteSysLog("Sale del manager")
         bEnableClose = True
+        NotifyIcon1.Visible = False
         Me.Close()
     End Sub
 
