@@ -98,6 +98,28 @@ Public Class ReadingRulesTests
     End Sub
 
     <Fact>
+    Public Sub MachineWhoseClientIsMissingAtCdIsAnotherGroupsAndItsCountersSaved()
+        Using f As New Fixture
+            Dim cdData = Path.Combine(Fixture.CdFolder, "ftp", "sys", "system" & f.Id & ".sqlite")
+            File.Copy(Path.Combine(Fixture.CdFolder, "ftp", "sys", "system.sqlite"), cdData)
+            Using cn As New Data.SQLite.SQLiteConnection("Data Source=" & cdData)
+                cn.Open()
+                Call New Data.SQLite.SQLiteCommand("INSERT INTO machines VALUES (3, 'UNK_0003', 0, 99, 0, 0, '127.0.0.4', '255.0.0.0', '127.0.0.1', 1, '2026-01-01', 'cd')", cn).ExecuteNonQuery()
+            End Using
+            f.SetSetting("sysRemoteFilename", "ftp://127.0.0.1:2121/sys/system" & f.Id & ".sqlite")
+            f.SetSetting("subnetRanges", "127.0.0.4-127.0.0.4")
+            f.SetSetting("sendmailEnable", "0")
+            f.SetSetting("sendftpEnable", "0")
+            f.Start()
+            f.Tick() ' a new day
+            Assert.True(Threading.Tasks.Task.Run(AddressOf f.Tick).Wait(30000), "the cycle waits for a device thread that failed")
+            File.Delete(cdData)
+            Assert.Equal({"UNK_0003|40|777"}, f.Query("Client", "SELECT serialnumber, counterclass_id, readvalue FROM counters"))
+            Assert.Contains("DEVICE;127.0.0.4;UNK_0003;Impresora asignada a otro grupo empresario", f.Log())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CountersGoToClass40OrTheSingleClassAndSameDayUpdates()
         Using f As New Fixture
             Global.EvneVex.ModImpresiones.CreateDatabase()

@@ -865,12 +865,12 @@ Module ModImpresiones
 
         If r.Read() Then
             ' The LEFT JOINs give DBNull for a missing client, article or brand. Appending ""
-            ' turns DBNull into "", so those fields come back empty instead of failing the
-            ' conversion.
+            ' turns DBNull into "", so those fields come back empty, and Val reads a missing
+            ' client's group as 0 (no group) instead of failing the conversion.
             GetDevice.ID = Trim(CType(r("Id") & "", String))
             GetDevice.SN = Trim(CType(r("SN") & "", String))
             GetDevice.idArticulo = Trim(CType(r("idArticulo") & "", String))
-            GetDevice.idGrupoEmpresario = Trim(CType(r("idGrupoEmpresario") & "", String))
+            GetDevice.idGrupoEmpresario = Val(r("idGrupoEmpresario") & "")
             GetDevice.idEmpresa = Trim(CType(r("idEmpresa") & "", String))
 
             GetDevice.IP = Trim(CType(r("IP") & "", String))
