@@ -57,6 +57,9 @@ Public Class ManagerTests
             Dim mail = Directory.GetFiles(Path.Combine(Manager.CdFolder, "mail", "new")).Select(Function(f) File.ReadAllText(f)).Single(Function(f) f.Contains("client" & m.Id))
             Assert.Contains("filename=EvneVex" & m.Id & ".log.", mail)
             Assert.Contains("Envío a CD por operador", m.Read("EvneVexSys.log"))
+            For Each copy In Directory.GetFiles(m.Folder, "*.20*")
+                File.Open(copy, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+            Next
         End Using
     End Sub
 

@@ -39,6 +39,11 @@ Public Class frmMain
         Dim copia As String = My.Settings.sysDbFullPath & "." & Format(Now(), "yyyy-MM-dd-HH-mm-ss")
 
         Try
+            If (bDetieneReinicia) Then
+                Using sc As New ServiceController(managedServiceName)
+                    sc.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 30))
+                End Using
+            End If
             Dim myCred As New System.Net.NetworkCredential(My.Settings.sysUpdateFtpUser, My.Settings.sysUpdateFtpPass)
 
             Dim request As FtpWebRequest = FtpWebRequest.Create(My.Settings.sysRemoteFilename)
@@ -170,6 +175,7 @@ Public Class frmMain
             Case Else
                 txtSvcStatus.Text = "DESCONOCIDO"
         End Select
+        sc.Dispose()
         EstadoToolStripMenuItem.Text = "Estado:" & txtSvcStatus.Text
         Timer1.Enabled = True
     End Sub
@@ -321,21 +327,25 @@ Public Class frmMain
 
     Public Sub SendMail(ByVal files As Collection)
         Try
-            Dim msg As New System.Net.Mail.MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody)
-            msg.IsBodyHtml = False
-            msg.Priority = MailPriority.High
-            Dim f As String
-            For Each f In files
-                Dim bb As New System.Net.Mail.Attachment(f, "application/octet-stream")
-                msg.Attachments.Add(bb)
-            Next
-            Dim client As SmtpClient = New SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
-            client.UseDefaultCredentials = False
-            client.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, _
-                              My.Settings.smtpPass)
-            client.EnableSsl = (My.Settings.smtpSslEnable.Trim() = "1")
-            client.Timeout = 60000
-            client.Send(msg)
+            ' The attachments are disposed with the message, so the copies they read are released.
+            Using msg As New System.Net.Mail.MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody), _
+                  attachments As AttachmentCollection = msg.Attachments
+                msg.IsBodyHtml = False
+                msg.Priority = MailPriority.High
+                Dim f As String
+                For Each f In files
+                    Dim bb As New System.Net.Mail.Attachment(f, "application/octet-stream")
+                    msg.Attachments.Add(bb)
+                Next
+                Using client As SmtpClient = New SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
+                    client.UseDefaultCredentials = False
+                    client.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, _
+                                      My.Settings.smtpPass)
+                    client.EnableSsl = (My.Settings.smtpSslEnable.Trim() = "1")
+                    client.Timeout = 60000
+                    client.Send(msg)
+                End Using
+            End Using
 
         Catch ex As Exception
             MsgBox("Error intentando enviar mail a CD: " & ex.Message)
@@ -369,11 +379,13 @@ Public Class frmMain
 
                     Dim itemContents = System.IO.File.ReadAllBytes(f)
 
-                    Dim itemStream = request.GetRequestStream()
+                    Using itemStream = request.GetRequestStream()
 
-                    itemStream.Write(itemContents, 0, itemContents.Length)
-                    itemStream.Close()
-                    itemStream.Dispose()
+                        itemStream.Write(itemContents, 0, itemContents.Length)
+                        itemStream.Close()
+                        itemStream.Dispose()
+                    End Using
+                    request.GetResponse().Close()
 
 
                 Catch ex As Exception

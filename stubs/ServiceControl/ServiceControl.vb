@@ -16,6 +16,7 @@ Namespace System.ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Inherits Global.System.ComponentModel.Component
         Private ReadOnly _name As String
 
         Public Sub New(name As String)
@@ -65,6 +66,14 @@ Namespace System.ServiceProcess
             Dim pid = RunningPid()
             If pid = 0 Then Throw New InvalidOperationException("Service " & _name & " is not running")
             Global.System.Diagnostics.Process.Start("kill", "-TERM " & pid).WaitForExit()
+        End Sub
+
+        Public Sub WaitForStatus(desiredStatus As ServiceControllerStatus, timeout As TimeSpan)
+            Dim deadline = DateTime.Now + timeout
+            While Status <> desiredStatus
+                If DateTime.Now > deadline Then Throw New Global.System.TimeoutException("Service " & _name & " did not reach " & desiredStatus.ToString())
+                Global.System.Threading.Thread.Sleep(250)
+            End While
         End Sub
     End Class
 End Namespace
