@@ -54,6 +54,58 @@ Public Class RulesTests
             Assert.Contains("Error 4: falló la descarga para actualización automática", f.SysLog())
             Assert.Contains("Error 5: falló la actualización automática", f.SysLog())
             Assert.Equal("old", File.ReadAllText(f.File("system.sqlite")))
+
+            f.SetSetting("sysRemoteFilename", "ftp://127.0.0.1:" & CutDownloadServer() & "/sys/system.sqlite")
+            f.CallService("AutomaticUpdate", True)
+            Assert.Contains("426", f.SysLog())
+            Assert.Equal("old", File.ReadAllText(f.File("system.sqlite")))
+        End Using
+    End Sub
+
+    ''' <summary>An FTP server on loopback for one session, whose download stops after 1000 bytes with a 426 reply.</summary>
+    Private Shared Function CutDownloadServer() As Integer
+        Dim control As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        control.Start()
+        Threading.Tasks.Task.Run(
+            Sub()
+                Dim data As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                data.Start()
+                Dim port = DirectCast(data.LocalEndpoint, Net.IPEndPoint).Port
+                Using client = control.AcceptTcpClient(), reader As New StreamReader(client.GetStream()), writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    writer.WriteLine("220 CD")
+                    Dim command = reader.ReadLine()
+                    While command IsNot Nothing
+                        Select Case command.Split(" "c)(0)
+                            Case "USER" : writer.WriteLine("331 clave")
+                            Case "PASS" : writer.WriteLine("230 ok")
+                            Case "PWD" : writer.WriteLine("257 ""/""")
+                            Case "PASV" : writer.WriteLine("227 Passive (127,0,0,1," & port \ 256 & "," & port Mod 256 & ")")
+                            Case "RETR"
+                                writer.WriteLine("150 enviando")
+                                Using transfer = data.AcceptTcpClient()
+                                    transfer.GetStream().Write(New Byte(999) {}, 0, 1000)
+                                End Using
+                                writer.WriteLine("426 transferencia cortada")
+                            Case Else : writer.WriteLine("200 ok")
+                        End Select
+                        command = reader.ReadLine()
+                    End While
+                End Using
+                data.Stop()
+                control.Stop()
+            End Sub)
+        Return DirectCast(control.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
+    <Fact>
+    Public Sub CycleThatFailsStillSchedulesTheNext()
+        Using f As New Fixture
+            f.SetSetting("clientDbFullPath", f.WinPath("missing\client.sqlite"))
+            f.Start()
+            f.Tick() ' a new day
+            Assert.Throws(Of Reflection.TargetInvocationException)(Sub() f.CallService("timerBroadcast_Tick", Nothing, EventArgs.Empty))
+            Assert.True(f.Timer().Enabled)
+            Assert.Equal(60000.0, f.Timer().Interval)
         End Using
     End Sub
 
@@ -86,6 +138,7 @@ Public Class RulesTests
         Assert.Equal("SN123", Normalize(Chr(1) & "SN123-54-0" & Chr(0)))
         Assert.Equal("ABC", Normalize("%41%42%43"))
         Assert.Equal("", Normalize("X"))
+        Assert.Equal("", Normalize("- -"))
         Assert.Equal("A", StringToHexa("%01%15%41"))
         Assert.Equal("plain", StringToHexa("plain"))
     End Sub

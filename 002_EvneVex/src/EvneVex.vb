@@ -398,8 +398,14 @@ Public Class EvneVex
 
         ' The next update waits one 60-second tick per minute counted. With _timeBetweenAttempts =
         ' 15 the counter goes from 0 to 15 over fifteen ticks and the sixteenth tick runs the
-        ' update, about 16 minutes after the previous one ended plus its own run time.
-        Call Actualizar()
+        ' update, about 16 minutes after the previous one ended plus its own run time. A cycle that
+        ' fails still switches the timer back on, so the next one runs.
+        Try
+            Call Actualizar()
+        Finally
+            timerBroadcast.Interval = 60000
+            timerBroadcast.Enabled = True
+        End Try
     End Sub
 
     Public Sub DiscovererAgentFound(ByVal sender As Object, ByVal e As AgentFoundEventArgs)
@@ -585,23 +591,24 @@ Public Class EvneVex
                 System.Net.ServicePointManager.ServerCertificateValidationCallback =
                     AddressOf AcceptAllCertifications
 
-                Dim ftpRespuesta As FtpWebResponse = solicitud.GetResponse()
-                Using respuestaStream = ftpRespuesta.GetResponseStream()
-                    Using archivoStream As New FileStream(copiaArchivo, FileMode.Create)
-                        ' VB array bounds are inclusive: this buffer holds 2048 bytes.
-                        Dim archivoBuffer(2047) As Byte
-                        Dim byteCount As Integer = 0
-                        Do
-                            byteCount = respuestaStream.Read(archivoBuffer, 0, archivoBuffer.Length)
-                            archivoStream.Write(archivoBuffer, 0, byteCount)
-                        Loop While byteCount <> 0
+                Using ftpRespuesta As FtpWebResponse = solicitud.GetResponse()
+                    Using respuestaStream = ftpRespuesta.GetResponseStream()
+                        Using archivoStream As New FileStream(copiaArchivo, FileMode.Create)
+                            ' VB array bounds are inclusive: this buffer holds 2048 bytes.
+                            Dim archivoBuffer(2047) As Byte
+                            Dim byteCount As Integer = 0
+                            Do
+                                byteCount = respuestaStream.Read(archivoBuffer, 0, archivoBuffer.Length)
+                                archivoStream.Write(archivoBuffer, 0, byteCount)
+                            Loop While byteCount <> 0
+                            respuestaStream.Close()
+                            archivoStream.Flush()
+                            archivoStream.Close()
+                        End Using
                         respuestaStream.Close()
-                        archivoStream.Flush()
-                        archivoStream.Close()
                     End Using
-                    respuestaStream.Close()
+                    ftpRespuesta.Close()
                 End Using
-                ftpRespuesta.Close()
                 solicitud = Nothing
 
                 WriteSysLog("   La descarga finalizó OK")
@@ -610,6 +617,9 @@ Public Class EvneVex
             Catch ex As Exception
                 WriteSysLog("   Error 4: falló la descarga para actualización automática: " & ex.Message)
                 WriteLog("PROCESS;-;   Error 4: falló la descarga para actualización automática: " & ex.Message)
+                ' A download cut partway leaves a truncated temporary file; it is removed so that it
+                ' never replaces the system database.
+                IO.File.Delete(copiaArchivo)
             End Try
 
             ' The copy is in its own Try and runs whether or not the download succeeded. If the
@@ -683,24 +693,28 @@ Public Class EvneVex
 
     Public Sub SendMail(ByVal files As Collection)
         Try
-            Dim m As New MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody)
-            m.IsBodyHtml = False
-            m.Priority = MailPriority.High
+            ' The attachments are disposed with the message, so the copies they read are released.
+            Using m As New MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody),
+                  attachments As AttachmentCollection = m.Attachments
+                m.IsBodyHtml = False
+                m.Priority = MailPriority.High
 
-            For Each sFile As String In files
-                m.Attachments.Add(New Attachment(sFile, "application/octet-stream"))
-            Next
+                For Each sFile As String In files
+                    m.Attachments.Add(New Attachment(sFile, "application/octet-stream"))
+                Next
 
-            Dim smtp As New SmtpClient(My.Settings.smtpServer, My.Settings.smtpPort)
+                Using smtp As New SmtpClient(My.Settings.smtpServer, My.Settings.smtpPort)
 
-            smtp.UseDefaultCredentials = False
-            smtp.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, My.Settings.smtpPass)
-            smtp.EnableSsl = (My.Settings.smtpSslEnable.Trim = "1")
-            ' The setting is in seconds and SmtpClient.Timeout is in milliseconds. The 2000-second
-            ' maximum gives 2,000,000, which fits in an Integer.
-            smtp.Timeout = _smtp_timeout * 1000
+                    smtp.UseDefaultCredentials = False
+                    smtp.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, My.Settings.smtpPass)
+                    smtp.EnableSsl = (My.Settings.smtpSslEnable.Trim = "1")
+                    ' The setting is in seconds and SmtpClient.Timeout is in milliseconds. The 2000-second
+                    ' maximum gives 2,000,000, which fits in an Integer.
+                    smtp.Timeout = _smtp_timeout * 1000
 
-            smtp.Send(m)
+                    smtp.Send(m)
+                End Using
+            End Using
             WriteSysLog("  Mail enviado")
         Catch ex As Exception
             WriteSysLog("  Error 6: no fue posible enviar el mail a CD: " & ex.Message)
@@ -743,10 +757,12 @@ Public Class EvneVex
 
                     Dim bytes() As Byte = IO.File.ReadAllBytes(strFile)
 
-                    Dim rqStream As IO.Stream = request.GetRequestStream
-                    rqStream.Write(bytes, 0, bytes.Length)
-                    rqStream.Close()
-                    rqStream.Dispose()
+                    Using rqStream As IO.Stream = request.GetRequestStream
+                        rqStream.Write(bytes, 0, bytes.Length)
+                        rqStream.Close()
+                        rqStream.Dispose()
+                    End Using
+                    request.GetResponse().Close()
                     WriteSysLog("  Archivo enviado: " & strFile & " -> " & fileName)
                 Catch ex As Exception
                     WriteSysLog("  Error 8: no fue posible enviar el archivo por FTP a CD: " & ex.Message)

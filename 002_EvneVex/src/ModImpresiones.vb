@@ -993,14 +993,14 @@ Module ModImpresiones
             endStr = Texto.Length
             iniStr = -1
             ' The second pass narrows the text to its first and last ASCII letter or digit, using
-            ' the same swapped index names.
+            ' the same swapped index names. Text with no letter or digit at all becomes "".
             For i = 0 To Texto.Length - 1
                 If EsAlfanumerico(Texto.Substring(i, 1)) Then
                     If endStr > i Then endStr = i
                     If iniStr < i Then iniStr = i
                 End If
             Next
-            Texto = Texto.Substring(endStr, iniStr - endStr + 1)
+            Texto = If(iniStr < 0, "", Texto.Substring(endStr, iniStr - endStr + 1))
             ' Each remaining inner character outside 0-9, A-Z and a-z is replaced one for one by
             ' "_". This includes spaces, hyphens and accented letters, so the result is as long as
             ' the trimmed span.
