@@ -268,18 +268,16 @@ Public Class EvneVex
                         If ip1_parts.Length = 4 AndAlso ip2_parts.Length = 4 AndAlso
                             ip1_parts(0) = ip2_parts(0) AndAlso ip1_parts(1) = ip2_parts(1) Then
                             'Tienen el mimso prefijo
-                            Dim ip1_val As Long = Val(ip1_parts(2))
-                            ' ip1_val and ipx1_val are the third octets of the start and end
-                            ' addresses; ip2_val and ipx2_val are their fourth octets.
-                            Dim ip2_val As Long = Val(ip1_parts(3))
-                            Dim ipx1_val As Long = Val(ip2_parts(2))
-                            Dim ipx2_val As Long = Val(ip2_parts(3))
+                            Dim ip1_octet3 As Long = Val(ip1_parts(2))
+                            Dim ip1_octet4 As Long = Val(ip1_parts(3))
+                            Dim ip2_octet3 As Long = Val(ip2_parts(2))
+                            Dim ip2_octet4 As Long = Val(ip2_parts(3))
 
-                            If ip1_val >= 0 And ipx1_val <= 255 And ip1_val <= ipx1_val And
-                                ip2_val >= 0 And ipx2_val <= 255 And ip2_val <= ipx2_val Then
+                            If ip1_octet3 >= 0 And ip2_octet3 <= 255 And ip1_octet3 <= ip2_octet3 And
+                                ip1_octet4 >= 0 And ip2_octet4 <= 255 And ip1_octet4 <= ip2_octet4 Then
                                 'Terminaciones OK
-                                For i = ip1_val To ipx1_val
-                                    Dim newRange As New clsIpRange(ip1_parts(0) & "." & ip1_parts(1) & "." & Format(i), ip2_val, ipx2_val)
+                                For i = ip1_octet3 To ip2_octet3
+                                    Dim newRange As New clsIpRange(ip1_parts(0) & "." & ip1_parts(1) & "." & Format(i), ip1_octet4, ip2_octet4)
                                     rangos.Add(newRange)
                                 Next
                             Else
