@@ -375,7 +375,7 @@ Public Class frmMain
                     request.Credentials = New System.Net.NetworkCredential(My.Settings.ftpUser, My.Settings.ftpPass)
                     request.Method = WebRequestMethods.Ftp.UploadFile
                     request.EnableSsl = (My.Settings.ftpSslEnable.Trim() = "1")
-                    ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+                    ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptValidCertificates)
 
                     Dim itemContents = System.IO.File.ReadAllBytes(f)
 
@@ -395,7 +395,7 @@ Public Class frmMain
         Next
     End Sub
 
-    Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Function AcceptValidCertificates(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 

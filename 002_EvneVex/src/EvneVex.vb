@@ -587,7 +587,7 @@ Public Class EvneVex
                 solicitud.Method = WebRequestMethods.Ftp.DownloadFile
 
                 System.Net.ServicePointManager.ServerCertificateValidationCallback =
-                    AddressOf AcceptAllCertifications
+                    AddressOf AcceptValidCertificates
 
                 Using ftpRespuesta As FtpWebResponse = solicitud.GetResponse()
                     Using respuestaStream = ftpRespuesta.GetResponseStream()
@@ -751,7 +751,7 @@ Public Class EvneVex
                     request.EnableSsl = (My.Settings.ftpSslEnable.Trim = "1")
 
                     System.Net.ServicePointManager.ServerCertificateValidationCallback =
-                        AddressOf AcceptAllCertifications
+                        AddressOf AcceptValidCertificates
 
                     Dim bytes() As Byte = IO.File.ReadAllBytes(strFile)
 
@@ -769,13 +769,12 @@ Public Class EvneVex
         Next
     End Sub
 
-    Public Function AcceptAllCertifications(sender As Object, _
+    Public Function AcceptValidCertificates(sender As Object, _
            certification As X509Certificate, _
            chain As X509Chain, _
            sslPolicyErrors As SslPolicyErrors) As Boolean
-        ' Despite the name, this returns True only when the certificate has no policy errors. It
-        ' is set on ServicePointManager, so it applies to every TLS connection made by the
-        ' process, not just this request.
+        ' Set on ServicePointManager, so it applies to every TLS connection made by the process,
+        ' not just this request.
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
 
