@@ -62,15 +62,9 @@ Public Class frmMain
                             l = ftpStream.Read(buffer, 0, buffer.Length)
                             writeStream.Write(buffer, 0, l)
                         Loop While l <> 0
-                        ftpStream.Close()
-                        writeStream.Flush()
-                        writeStream.Close()
                     End Using
-                    ftpStream.Close()
                 End Using
-                response.Close()
             End Using
-            request = Nothing
 
             File.Copy(copia, My.Settings.sysDbFullPath, True)
             File.Delete(copia)
@@ -382,8 +376,6 @@ Public Class frmMain
                     Using itemStream = request.GetRequestStream()
 
                         itemStream.Write(itemContents, 0, itemContents.Length)
-                        itemStream.Close()
-                        itemStream.Dispose()
                     End Using
                     request.GetResponse().Close()
 

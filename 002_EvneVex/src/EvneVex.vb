@@ -599,15 +599,9 @@ Public Class EvneVex
                                 byteCount = respuestaStream.Read(archivoBuffer, 0, archivoBuffer.Length)
                                 archivoStream.Write(archivoBuffer, 0, byteCount)
                             Loop While byteCount <> 0
-                            respuestaStream.Close()
-                            archivoStream.Flush()
-                            archivoStream.Close()
                         End Using
-                        respuestaStream.Close()
                     End Using
-                    ftpRespuesta.Close()
                 End Using
-                solicitud = Nothing
 
                 WriteSysLog("   La descarga finalizó OK")
                 WriteLog("PROCESS;-;   La descarga finalizó OK")
@@ -757,8 +751,6 @@ Public Class EvneVex
 
                     Using rqStream As IO.Stream = request.GetRequestStream
                         rqStream.Write(bytes, 0, bytes.Length)
-                        rqStream.Close()
-                        rqStream.Dispose()
                     End Using
                     request.GetResponse().Close()
                     WriteSysLog("  Archivo enviado: " & strFile & " -> " & fileName)
