@@ -962,45 +962,45 @@ Module ModImpresiones
         Dim i As Integer, iniStr As Integer, endStr As Integer
         Normalize = ""
 
-        endStr = Texto.Length
-        iniStr = -1
+        iniStr = Texto.Length
+        endStr = -1
 
 
-        ' Despite the names, endStr ends as the index of the first printable ASCII character and
-        ' iniStr as the index of the last printable one that is not a dot. Trailing dots are cut
-        ' off, while leading dots are kept.
+        ' iniStr ends as the index of the first printable ASCII character and endStr as the index
+        ' of the last printable one that is not a dot. Trailing dots are cut off, while leading
+        ' dots are kept.
         For i = 0 To Texto.Length - 1
             If EsASCII(Texto.Substring(i, 1)) Then
-                If endStr > i Then endStr = i
-                If iniStr < i Then
+                If iniStr > i Then iniStr = i
+                If endStr < i Then
                     If InStr(".", Texto.Substring(i, 1)) <= 0 Then
-                        iniStr = i
+                        endStr = i
                     End If
                 End If
             End If
         Next
 
         ' This only runs when the printable span covers at least two positions. A single printable
-        ' character leaves iniStr equal to endStr, and the result stays "".
-        If iniStr > endStr Then
-            ' The span from endStr to iniStr, both inclusive, is what gets decoded. Control bytes
+        ' character leaves endStr equal to iniStr, and the result stays "".
+        If endStr > iniStr Then
+            ' The span from iniStr to endStr, both inclusive, is what gets decoded. Control bytes
             ' before and after the text never reach StringToHexa, and the span is never empty
             ' there.
-            Texto = StringToHexa(Texto.Substring(endStr, iniStr - endStr + 1))
+            Texto = StringToHexa(Texto.Substring(iniStr, endStr - iniStr + 1))
             ' The "-54-0" suffix is removed after decoding, so it is also removed when it came out
             ' of percent-encoded text.
             If Texto.EndsWith("-54-0") Then Texto = Texto.Substring(0, Texto.Length - 5)
-            endStr = Texto.Length
-            iniStr = -1
-            ' The second pass narrows the text to its first and last ASCII letter or digit, using
-            ' the same swapped index names. Text with no letter or digit at all becomes "".
+            iniStr = Texto.Length
+            endStr = -1
+            ' The second pass narrows the text to its first and last ASCII letter or digit. Text
+            ' with no letter or digit at all becomes "".
             For i = 0 To Texto.Length - 1
                 If EsAlfanumerico(Texto.Substring(i, 1)) Then
-                    If endStr > i Then endStr = i
-                    If iniStr < i Then iniStr = i
+                    If iniStr > i Then iniStr = i
+                    If endStr < i Then endStr = i
                 End If
             Next
-            Texto = If(iniStr < 0, "", Texto.Substring(endStr, iniStr - endStr + 1))
+            Texto = If(endStr < 0, "", Texto.Substring(iniStr, endStr - iniStr + 1))
             ' Each remaining inner character outside 0-9, A-Z and a-z is replaced one for one by
             ' "_". This includes spaces, hyphens and accented letters, so the result is as long as
             ' the trimmed span.
