@@ -139,7 +139,7 @@ Public Class RulesTests
         Assert.Equal("ABC", Normalize("%41%42%43"))
         Assert.Equal("", Normalize("X"))
         Assert.Equal("", Normalize("- -"))
-        Assert.Equal("A", StringToHexa("%01%15%41"))
-        Assert.Equal("plain", StringToHexa("plain"))
+        Assert.Equal("A", HexaToString("%01%15%41"))
+        Assert.Equal("plain", HexaToString("plain"))
     End Sub
 End Class

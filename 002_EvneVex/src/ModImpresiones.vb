@@ -934,10 +934,10 @@ Module ModImpresiones
     ''' Text not starting with "%" is returned unchanged. Example: "%41%42" gives "AB". The input
     ''' must not be empty, because its first character is read.
     ''' </summary>
-    Public Function StringToHexa(ByVal Texto As String) As String
+    Public Function HexaToString(ByVal Texto As String) As String
         Dim i As Integer
         If Texto.Substring(0, 1) = "%" Then
-            StringToHexa = ""
+            HexaToString = ""
             ' A leading "%01%15" is dropped only when more text follows it (length over 6).
             ' "%01%15%41" decodes to "A", while exactly "%01%15" decodes to the characters &H01
             ' and &H15.
@@ -947,10 +947,10 @@ Module ModImpresiones
             ' Steps of three assume every group is "%" plus exactly two hex digits. The "%" itself
             ' is skipped by reading from i + 1.
             For i = 1 To Len(Texto) Step 3
-                StringToHexa += Chr(CInt("&h" & Mid(Texto, i + 1, 2)))
+                HexaToString += Chr(CInt("&h" & Mid(Texto, i + 1, 2)))
             Next
         Else
-            StringToHexa = Texto
+            HexaToString = Texto
         End If
     End Function
     ''' <summary>
@@ -984,9 +984,9 @@ Module ModImpresiones
         ' character leaves endStr equal to iniStr, and the result stays "".
         If endStr > iniStr Then
             ' The span from iniStr to endStr, both inclusive, is what gets decoded. Control bytes
-            ' before and after the text never reach StringToHexa, and the span is never empty
+            ' before and after the text never reach HexaToString, and the span is never empty
             ' there.
-            Texto = StringToHexa(Texto.Substring(iniStr, endStr - iniStr + 1))
+            Texto = HexaToString(Texto.Substring(iniStr, endStr - iniStr + 1))
             ' The "-54-0" suffix is removed after decoding, so it is also removed when it came out
             ' of percent-encoded text.
             If Texto.EndsWith("-54-0") Then Texto = Texto.Substring(0, Texto.Length - 5)
