@@ -328,8 +328,7 @@ Public Class frmMain
                 msg.Priority = MailPriority.High
                 Dim f As String
                 For Each f In files
-                    Dim bb As New System.Net.Mail.Attachment(f, "application/octet-stream")
-                    msg.Attachments.Add(bb)
+                    msg.Attachments.Add(New System.Net.Mail.Attachment(f, "application/octet-stream"))
                 Next
                 Using client As SmtpClient = New SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
                     client.UseDefaultCredentials = False

@@ -53,11 +53,10 @@ Module ModImpresiones
         Dim cn As New SQLiteConnection
         Try
             'Verifica la existencia del archivo de base de datos SQLite Local Y SI NO EXISTE LO CREA
-            Dim x As Boolean = Dir(My.Settings.sysDbFullPath.Trim) = ""
             ' Dir returns "" when no file matches the path, so an empty database file is created
             ' only when it is missing. Each table is checked separately afterwards, so a missing
             ' table is also added to an existing file.
-            If x Then
+            If Dir(My.Settings.sysDbFullPath.Trim) = "" Then
                 WriteLog("DB;-;Crea archivo;" & My.Settings.sysDbFullPath.Trim, False)
                 SQLiteConnection.CreateFile(My.Settings.sysDbFullPath.Trim)
                 WriteLog("DB;-;Archivo creado correctamente;" & My.Settings.sysDbFullPath.Trim, True)
@@ -389,10 +388,9 @@ Module ModImpresiones
         Dim cn As New SQLiteConnection
 
         'Verifica la existencia del archivo de base de datos SQLite Local Y SI NO EXISTE LO CREA
-        Dim x As Boolean = Dir(My.Settings.clientDbFullPath.Trim) = ""
         ' Unlike the system database, file creation here happens outside the Try, so a CreateFile
         ' failure reaches CreateDatabase instead of being logged.
-        If x Then
+        If Dir(My.Settings.clientDbFullPath.Trim) = "" Then
             WriteLog("DB;-;Crea archivo;" & My.Settings.clientDbFullPath.Trim, False)
             SQLiteConnection.CreateFile(My.Settings.clientDbFullPath.Trim)
 
@@ -588,8 +586,7 @@ Module ModImpresiones
             If Not r("oid") Is Nothing Then
                 ' Generic lookups always get factor 1. Only GetSpecificOIDs reads a factor from
                 ' consultas.
-                Dim tmpOid As New clsOid(r("id"), r("oid"), r("name"), 1, TipoOID)
-                myOids.Add(tmpOid)
+                myOids.Add(New clsOid(r("id"), r("oid"), r("name"), 1, TipoOID))
             End If
         End While
 
@@ -638,8 +635,7 @@ Module ModImpresiones
             Dim r As SQLiteDataReader = cmd.ExecuteReader()
             While r.Read()
                 If Not r("OID") Is Nothing Then
-                    Dim tmpOid As New clsOid(r("ID"), r("OID"), r("Descripcion"), r("Factor"), clsOid.tipoOid.toGenerico)
-                    myOids.Add(tmpOid)
+                    myOids.Add(New clsOid(r("ID"), r("OID"), r("Descripcion"), r("Factor"), clsOid.tipoOid.toGenerico))
                 End If
             End While
 
@@ -845,7 +841,6 @@ Module ModImpresiones
     Public Function GetDevice(ByVal SN As String) As clsMaquina
         Dim cmd As SQLiteCommand
         Dim cn As New SQLiteConnection
-        Dim Buf As Boolean = False
         GetDevice = New clsMaquina(0, SN)
         cn.ConnectionString = GetConnectionString("System")
         cn.Open()
@@ -867,22 +862,20 @@ Module ModImpresiones
             ' The LEFT JOINs give DBNull for a missing client, article or brand. Appending ""
             ' turns DBNull into "", so those fields come back empty, and Val reads a missing
             ' client's group as 0 (no group) instead of failing the conversion.
-            GetDevice.ID = Trim(CType(r("Id") & "", String))
-            GetDevice.SN = Trim(CType(r("SN") & "", String))
-            GetDevice.idArticulo = Trim(CType(r("idArticulo") & "", String))
+            GetDevice.ID = Trim(r("Id") & "")
+            GetDevice.SN = Trim(r("SN") & "")
+            GetDevice.idArticulo = Trim(r("idArticulo") & "")
             GetDevice.idGrupoEmpresario = Val(r("idGrupoEmpresario") & "")
-            GetDevice.idEmpresa = Trim(CType(r("idEmpresa") & "", String))
+            GetDevice.idEmpresa = Trim(r("idEmpresa") & "")
 
-            GetDevice.IP = Trim(CType(r("IP") & "", String))
-            GetDevice.Mask = Trim(CType(r("Mask") & "", String))
-            GetDevice.Gateway = Trim(CType(r("Gateway") & "", String))
-            GetDevice.Marca = Trim(CType(r("Marca") & "", String))
-            GetDevice.Model = Trim(CType(r("Modelo") & "", String))
+            GetDevice.IP = Trim(r("IP") & "")
+            GetDevice.Mask = Trim(r("Mask") & "")
+            GetDevice.Gateway = Trim(r("Gateway") & "")
+            GetDevice.Marca = Trim(r("Marca") & "")
+            GetDevice.Model = Trim(r("Modelo") & "")
             ' Estado is True only when status reads exactly 1. Any other value, or a null, gives
             ' False.
-            GetDevice.Estado = (Trim(CType(r("Estado") & "", String)) = "1")
-
-            Buf = True
+            GetDevice.Estado = (Trim(r("Estado") & "") = "1")
         End If
 
         r.Close()
