@@ -238,7 +238,7 @@ Public Class frmMain
 
 
         Catch ex As Exception
-            MsgBox("Error" & vbNewLine & ex.Message.ToString, MsgBoxStyle.Information, "Error Service Verification")
+            MsgBox("Error" & vbNewLine & ex.Message, MsgBoxStyle.Information, "Error Service Verification")
 
         End Try
     End Sub

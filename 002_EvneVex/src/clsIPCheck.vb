@@ -78,7 +78,7 @@ Public Class clsIPCheck
     End Sub
 
     Public Function isAPrinter(IP As String) As Boolean
-        If IP.ToString.Trim.Length > 0 Then
+        If IP.Trim.Length > 0 Then
             ' SNMPGet returns "" when nothing answered.
             Return SNMPGet(IP, SNMP_TPC_OID, "Es una impresora?").Trim.Length > 0
         End If
@@ -124,11 +124,11 @@ Public Class clsIPCheck
         Dim oidCol As Collection = ModImpresiones.GetOIDs(clsOid.tipoOid.toColores)
 
         For Each O As clsOid In oidCol
-            Dim AllTrays As String = Trim(SNMPGet(IP, O.OID, "GetPrinterColors") & "")
+            Dim NewColores As String = Trim(SNMPGet(IP, O.OID, "GetPrinterColors") & "")
 
-            If AllTrays.Length > 0 Then
+            If NewColores.Length > 0 Then
                 ' The first non-empty answer wins, even if Val turns it into 0.
-                Return Val(AllTrays)
+                Return Val(NewColores)
             End If
         Next
 
@@ -138,10 +138,10 @@ Public Class clsIPCheck
         Dim oidTPC As Collection = ModImpresiones.GetOIDs(clsOid.tipoOid.toTPC)
 
         For Each O As clsOid In oidTPC
-            Dim AllTrays As String = Trim(SNMPGet(IP, O.OID, "GetPrinterTPC") & "")
+            Dim NewTPC As String = Trim(SNMPGet(IP, O.OID, "GetPrinterTPC") & "")
 
-            If AllTrays.Length > 0 Then
-                Return Val(AllTrays)
+            If NewTPC.Length > 0 Then
+                Return Val(NewTPC)
             End If
         Next
 
@@ -164,9 +164,9 @@ Public Class clsIPCheck
     End Function
 
     Private Function GetPrinterMarca(IP As String) As String
-        Dim oidModel As Collection = ModImpresiones.GetOIDs(clsOid.tipoOid.toMarca)
+        Dim oidMarca As Collection = ModImpresiones.GetOIDs(clsOid.tipoOid.toMarca)
 
-        For Each O As clsOid In oidModel
+        For Each O As clsOid In oidMarca
 
             Dim NewMarca As String = Trim(SNMPGet(IP, O.OID, "GetPrinterManufacturer") & "")
 
@@ -250,7 +250,7 @@ Public Class clsIPCheck
                         End If
                     Next
                 Catch ex As Lextm.SharpSnmpLib.SnmpException
-                    Dim emessage As String = ex.Message.ToString
+                    Dim emessage As String = ex.Message
                     If emessage.IndexOf("TimeoutException") > 0 Then
                         emessage = "Timeout"
                     Else
@@ -266,7 +266,7 @@ Public Class clsIPCheck
                     WriteLog("SNMP;" & sIP & ";" & Community & ";" & Objetivo & ";" & sOID & ";" & emessage, True)
 
                 Catch ex As Exception
-                    WriteLog("SNMP;" & sIP & ";" & Community & ";" & Objetivo & ";" & sOID & ";" & "Error 9:" & ex.Message.ToString, True)
+                    WriteLog("SNMP;" & sIP & ";" & Community & ";" & Objetivo & ";" & sOID & ";" & "Error 9:" & ex.Message, True)
                 End Try
             Next
         Else
