@@ -169,14 +169,14 @@ Public Class clsMaquina
     End Property
 
     ''' <summary>
-    ''' The group is taken from modImpresiones.GetIdGrupoEmpresario when the instance is built. The
+    ''' The group is taken from ModImpresiones.GetIdGrupoEmpresario when the instance is built. The
     ''' other ids start at 0 and the strings start empty.
     ''' </summary>
-    Public Sub New(Optional sID As Long = 0, Optional sSN As String = "")
-        _ID = sID
+    Public Sub New(Optional lID As Long = 0, Optional sSN As String = "")
+        _ID = lID
         _SN = sSN
         _idArticulo = 0
-        _idGrupoEmpresario = modImpresiones.GetIdGrupoEmpresario()
+        _idGrupoEmpresario = ModImpresiones.GetIdGrupoEmpresario()
         _idEmpresa = 0
         _idSucursal = 0
         _idSector = 0

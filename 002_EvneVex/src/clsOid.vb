@@ -52,12 +52,12 @@ Public Class clsOid
     ''' <summary>
     ''' Factor defaults to 1, so a counter reading is taken as is.
     ''' </summary>
-    Public Sub New(Optional sID As Long = 0, Optional sOID As String = "", Optional sDescripcion As String = "", Optional sFactor As Long = 1, Optional sTipo As tipoOid = tipoOid.toGenerico)
-        _ID = sID
+    Public Sub New(Optional lID As Long = 0, Optional sOID As String = "", Optional sDescripcion As String = "", Optional lFactor As Long = 1, Optional eTipo As tipoOid = tipoOid.toGenerico)
+        _ID = lID
         _OID = sOID
         _Descripcion = sDescripcion
-        _Factor = sFactor
-        _Tipo = sTipo
+        _Factor = lFactor
+        _Tipo = eTipo
     End Sub
 
 End Class
