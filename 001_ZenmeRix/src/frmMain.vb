@@ -57,11 +57,11 @@ Public Class frmMain
                 Using ftpStream As Stream = response.GetResponseStream
                     Using writeStream As New FileStream(copia, FileMode.Create)
                         Dim buffer(2048) As Byte
-                        Dim l = 0
+                        Dim byteCount = 0
                         Do
-                            l = ftpStream.Read(buffer, 0, buffer.Length)
-                            writeStream.Write(buffer, 0, l)
-                        Loop While l <> 0
+                            byteCount = ftpStream.Read(buffer, 0, buffer.Length)
+                            writeStream.Write(buffer, 0, byteCount)
+                        Loop While byteCount <> 0
                     End Using
                 End Using
             End Using
