@@ -475,9 +475,7 @@ Public Class EvneVex
         If My.Settings.snmpBroadcastBySubnets = "1" Then
             Dim i As Long
             For Each rango As clsIpRange In _ipRanges
-                Dim start As Long = rango.Desde
-                Dim last As Long = rango.Hasta
-                For i = start To last
+                For i = rango.Desde To rango.Hasta
                     Dim strIP As String = rango.Prefijo & Format(i, "0")
                     Dim ip As IPAddress
                     If IPAddress.TryParse(strIP, ip) Then

@@ -82,7 +82,7 @@ Public Class clsCounter
 End Class
 
 ''' <summary>
-''' Snapshot of a device as seen on the network. TPC is stored in _LastTPC.
+''' Snapshot of a device as seen on the network.
 ''' </summary>
 Public Class clsDevice
     Private _SN As String
@@ -91,7 +91,7 @@ Public Class clsDevice
     Private _Proveedor As String
     Private _IdEstado As Long
     Private _Accesible As Boolean
-    Private _LastTPC As Long
+    Private _TPC As Long
     Private _idTrabajo As Long
     Private _Posicion As Long
     Private _Observaciones As String
@@ -146,10 +146,10 @@ Public Class clsDevice
     End Property
     Public Property TPC()
         Get
-            Return _LastTPC
+            Return _TPC
         End Get
         Set(value)
-            _LastTPC = CLng(value)
+            _TPC = CLng(value)
         End Set
     End Property
     Public Property Observaciones()
@@ -171,7 +171,7 @@ Public Class clsDevice
         _Proveedor = ""
         _IdEstado = 2
         _Accesible = False
-        _LastTPC = 0
+        _TPC = 0
         _Observaciones = ""
     End Sub
 

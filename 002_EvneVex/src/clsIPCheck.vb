@@ -186,7 +186,7 @@ Public Class clsIPCheck
     Private Sub RegisterCounters(maquina As clsMaquina)
 
         Dim id_ClasesContadores As Collection
-        Dim lngContador As Long, lstContador As Long
+        Dim idClaseContador As Long, totalContador As Long
         Dim lngCtrSngOid As Long
         Dim CurrOid As clsOid
 
@@ -202,18 +202,18 @@ Public Class clsIPCheck
                     ' Collection indexes start at 1.
                     ModImpresiones.SaveCounter(maquina, id_ClasesContadores(1), maquina.TPC)
                 Else
-                    For Each lngContador In id_ClasesContadores
-                        lstContador = 0
-                        For Each CurrOid In ModImpresiones.GetSpecificOIDs(lngContador, maquina)
+                    For Each idClaseContador In id_ClasesContadores
+                        totalContador = 0
+                        For Each CurrOid In ModImpresiones.GetSpecificOIDs(idClaseContador, maquina)
                             ' A failed read gives "" and Val makes it 0. Values of 0 or less add
                             ' nothing.
                             lngCtrSngOid = Val(SNMPGet(maquina.IP, CurrOid.OID, "RegisterCounters"))
                             If lngCtrSngOid > 0 Then
-                                lstContador = lstContador + (lngCtrSngOid * CurrOid.Factor)
+                                totalContador = totalContador + (lngCtrSngOid * CurrOid.Factor)
                             End If
                         Next
 
-                        ModImpresiones.SaveCounter(maquina, lngContador, lstContador)
+                        ModImpresiones.SaveCounter(maquina, idClaseContador, totalContador)
                     Next
                 End If
             End If
