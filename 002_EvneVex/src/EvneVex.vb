@@ -308,22 +308,22 @@ Public Class EvneVex
             dayOfW = Weekday(Now, FirstDayOfWeek.Sunday)
         End If
         Select Case dayOfW
-            Case 2
+            Case vbMonday
                 ' InStr matches the two letters anywhere in the setting, so separators are not
                 ' checked. An empty setting enables no day, and every tick then just waits another
                 ' minute.
                 checkDay = (InStr(_checkDays, "lu") > 0)
-            Case 3
+            Case vbTuesday
                 checkDay = (InStr(_checkDays, "ma") > 0)
-            Case 4
+            Case vbWednesday
                 checkDay = (InStr(_checkDays, "mi") > 0)
-            Case 5
+            Case vbThursday
                 checkDay = (InStr(_checkDays, "ju") > 0)
-            Case 6
+            Case vbFriday
                 checkDay = (InStr(_checkDays, "vi") > 0)
-            Case 7
+            Case vbSaturday
                 checkDay = (InStr(_checkDays, "sa") > 0)
-            Case 1
+            Case vbSunday
                 checkDay = (InStr(_checkDays, "do") > 0)
         End Select
 
